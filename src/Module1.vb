@@ -275,7 +275,7 @@ Module Module1
                                     Case 8
                                         _ElementHMag.UstawNazweTowaru(((pRow("Nazwa posiłku") & "") & IIf(Not (pRow("Nazwa wariantu") & "").ToString.Trim = "", " [" & (pRow("Nazwa wariantu") & "") & "]", "")).ToString.Trim)
                                     Case Else
-                                        _ElementHMag.UstawNazweTowaru((Convert.ToInt32(_ElementHMag.Stawka) & pRow("Nazwa posiłku") & "") & IIf(Not (pRow("Nazwa wariantu") & "").ToString.Trim = "", " [" & (pRow("Nazwa wariantu") & "") & "]", "").ToString.Trim)
+                                        _ElementHMag.UstawNazweTowaru(((Convert.ToInt32(_ElementHMag.Stawka) & pRow("Nazwa posiłku") & "") & IIf(Not (pRow("Nazwa wariantu") & "").ToString.Trim = "", " [" & (pRow("Nazwa wariantu") & "") & "]", "")).ToString.Trim)
                                 End Select
                             Else
                                 Select Case _ElementHMag.Stawka
@@ -484,7 +484,7 @@ Module Module1
                     _ElementHMag.TypNB = 2
                     _ElementHMag.TowarKod = pTwr.Kod
                     If JK_ImportFA._DataTable_Poz.Columns.Contains("Nazwa wariantu") Then
-                        _ElementHMag.UstawNazweTowaru((_row_tow(i)("Nazwa posiłku") & "") & IIf(Not (_row_tow(i)("Nazwa wariantu") & "").ToString.Trim = "", " [" & (_row_tow(i)("Nazwa wariantu") & "") & "]", "").ToString.Trim)
+                        _ElementHMag.UstawNazweTowaru(((_row_tow(i)("Nazwa posiłku") & "") & IIf(Not (_row_tow(i)("Nazwa wariantu") & "").ToString.Trim = "", " [" & (_row_tow(i)("Nazwa wariantu") & "") & "]", "")).ToString.Trim)
                     Else
                         _ElementHMag.UstawNazweTowaru((_row_tow(i)("Nazwa posiłku") & ""))
                     End If

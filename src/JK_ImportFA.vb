@@ -24,7 +24,8 @@ Module JK_ImportFA
                     Else
                         Dim _Wiersz = _Tabela.NewRow()
                         For i = 0 To _Tabela.Columns.Count - 1
-                            If (_Czytnik.GetValue(i) & "") <> "" Then _Wiersz(i) = _Czytnik.GetValue(i) & ""
+                            Dim _Wartosc = _Czytnik.GetValue(i) & ""
+                            If _Wartosc <> "" Then _Wiersz(i) = _Wartosc
                         Next
                         _Tabela.Rows.Add(_Wiersz)
                     End If

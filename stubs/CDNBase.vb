@@ -77,6 +77,7 @@ Namespace CDNBase
         ''' </summary>
         Public Sub Save(Optional ByVal pParametr As Object = Nothing)
             Dim _Nag = Login.Dane.Tables("CDN.TraNag")
+            Dim _Elem = Login.Dane.Tables("CDN.TraElem")
             For Each d As CDNHlmn.DokumentHaMagClass In _Dokumenty
                 If d.ID <> 0 Then Continue For
                 d.ID = _Nag.Rows.Count + 1
@@ -94,10 +95,10 @@ Namespace CDNBase
                 Next
                 For Each e As CDNHlmn.ElementHaMag In d.Elementy
                     If e.Lp = 0 Then _Lp += 1 : e.Lp = _Lp
-                    Dim _Element = Login.Dane.Tables("CDN.TraElem").NewRow()
+                    Dim _Element = _Elem.NewRow()
                     Firma.Przepisz(e, _Element)
                     _Element("TrE_TrNId") = d.ID
-                    _Element.Table.Rows.Add(_Element)
+                    _Elem.Rows.Add(_Element)
                 Next
                 For Each a As CDNTwrb1.DokAtrybutClass In d.Atrybuty
                     Login.Dane.Tables("CDN.DokAtrybuty").Rows.Add(d.ID, a.DeAID, a.Wartosc)

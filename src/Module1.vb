@@ -57,7 +57,7 @@ Module Module1
             End If
 
             '-- Sprawdzam czy już był dokument dodany ----------
-            _DataTable_Tranag = Module_JK_Tabele.Tabela_Select("trn_Numerobcy, trn_trnid, trn_Bufor, Trn_NumerPelny", "cdn.tranag", "Trn_Bufor = 0 and Trn_TypDokumentu = 302 and trn_Numerobcy = '" & _DataRow_Temp("Nr zamówienia").ToString.Replace("'", "''") & "' ", "", False, 0)
+            _DataTable_Tranag = Module_JK_Tabele.Tabela_Select("trn_Numerobcy, trn_trnid, trn_Bufor, Trn_NumerPelny", "cdn.tranag", "Trn_TypDokumentu = 302 and trn_Numerobcy = '" & _DataRow_Temp("Nr zamówienia").ToString.Replace("'", "''") & "' ", "", False, 0)
             '----------------------------------------------------------
 
             If _DataTable_Tranag.Rows.Count > 0 Then
@@ -142,7 +142,7 @@ Module Module1
 
 
             '------------------------------------------------------------------------------------
-            _row = JK_ImportFA._DataTable_Poz.Select(" [Nr zamówienia] = '" & pRowNag("Nr zamówienia") & "' ", "[Stawka VAT] desc")
+            _row = JK_ImportFA._DataTable_Poz.Select(" [Nr zamówienia] = '" & pRowNag("Nr zamówienia").ToString.Replace("'", "''") & "' ", "[Stawka VAT] desc")
             '-----------------------------------------------------------------------------------
 
 
@@ -439,7 +439,7 @@ Module Module1
 
 
                 '-- Najpierw tylko te które nie są usunięte  
-                _row_tow = JK_ImportFA._DataTable_Poz.Select("([Czy zmienione?] is null or [Czy zmienione?] = '' ) and  [Nr zamówienia] = '" & pRowNag("Nr zamówienia") & "' ", "[Czy zmienione?] desc")
+                _row_tow = JK_ImportFA._DataTable_Poz.Select("([Czy zmienione?] is null or [Czy zmienione?] = '' ) and  [Nr zamówienia] = '" & pRowNag("Nr zamówienia").ToString.Replace("'", "''") & "' ", "[Czy zmienione?] desc")
 
 
                 ' pListContainDeleted collects the Lp of elements whose name matches an unchanged
@@ -462,7 +462,7 @@ Module Module1
                 '-- Teraz te dodane i usunięte
                 Dim cenaUsuniete As Double
                 cenaUsuniete = 0
-                _row_tow = JK_ImportFA._DataTable_Poz.Select("([Czy zmienione?] = 'usunięte' ) and  [Nr zamówienia] = '" & pRowNag("Nr zamówienia") & "' ", "[Czy zmienione?] desc")
+                _row_tow = JK_ImportFA._DataTable_Poz.Select("([Czy zmienione?] = 'usunięte' ) and  [Nr zamówienia] = '" & pRowNag("Nr zamówienia").ToString.Replace("'", "''") & "' ", "[Czy zmienione?] desc")
                 For i As Integer = 0 To _row_tow.Length - 1  ' obliczam cenę pozycji usuniętap
                     ' Removed prices are summed unrounded, while added prices are rounded to 2
                     ' places before summing.
@@ -471,7 +471,7 @@ Module Module1
 
                 Dim cenaDodane As Double
                 cenaDodane = 0
-                _row_tow = JK_ImportFA._DataTable_Poz.Select("[Czy zmienione?] = 'dodane' and  [Nr zamówienia] = '" & pRowNag("Nr zamówienia") & "' ", "[Czy zmienione?] desc")
+                _row_tow = JK_ImportFA._DataTable_Poz.Select("[Czy zmienione?] = 'dodane' and  [Nr zamówienia] = '" & pRowNag("Nr zamówienia").ToString.Replace("'", "''") & "' ", "[Czy zmienione?] desc")
                 For i As Integer = 0 To _row_tow.Length - 1
                     ' dodanie elementu 
                     Dim _ElementHMag As CDNHlmn.ElementHaMagClass
@@ -558,8 +558,8 @@ Module Module1
     End Sub
 
     ''' <summary>
-    ''' Creates a correction of the existing invoice for a cancelled order. No element is changed
-    ''' here.
+    ''' Creates a correction of the existing invoice for a cancelled order: every copied element
+    ''' gets quantity 0.
     ''' </summary>
     Private Sub KorygujDoZera(ByVal pRowNag As DataRow, ByVal pTab As DataTable, ByVal _Form As Object)
         Try
@@ -575,6 +575,9 @@ Module Module1
                 ' Unlike Koryguj, Bufor is set before OryginalID.
                 oDokHaMagKor_doZera.Bufor = pBufor
                 oDokHaMagKor_doZera.OryginalID = pTab.Rows(0)("Trn_TrnID")
+                For Each _ElementHMag As CDNHlmn.ElementHaMagClass In oDokHaMagKor_doZera.Elementy
+                    _ElementHMag.IloscJM = 0
+                Next
 
 
                 Dim dokhamag_Atrybuty As CDNTwrb1.DokAtrybutClass

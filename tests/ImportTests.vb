@@ -96,6 +96,19 @@ Public Class ImportTests
         Dim _Kor = Tabela("CDN.TraNag", "TrN_TrNID = 2").Rows(0)
         Assert.Equal({302001, 302, 1}, {_Kor("TrN_Rodzaj"), _Kor("TrN_TypDokumentu"), _Kor("TrN_Korekta")})
         Assert.Equal({2, 302001, 1, 302000}, Tabela("CDN.TraNagRelacje").Rows(0).ItemArray)
+        Assert.Equal({0D}, Tabela("CDN.TraElem", "TrE_TrNId = 2").Rows.Cast(Of DataRow).Select(Function(w) CDec(w("TrE_IloscJM"))))
+    End Sub
+
+    <Fact>
+    Public Sub Faktura_w_buforze_nie_jest_dodawana_ponownie_ani_korygowana()
+        Module1.pBufor = 1
+        Dim _Nr = Zamowienie("Z1")
+        Pozycja("Z1", "Zupa", "0.08", "12")
+        Importuj()
+        _Nr("Czy edytowane") = "Tak"
+        Importuj()
+        Assert.Equal(1, Tabela("CDN.TraNag").Rows.Count)
+        Assert.Contains("jest w buforze", _Form.TSL_Status.Text)
     End Sub
 
     <Fact>

@@ -39,7 +39,7 @@ Module Module1
         Dim _licznik = 0
         ' Total row count, shown with _licznik as "(n/total)" in the status bar. _licznik counts
         ' only this call.
-        Dim _if As Integer = pom_row.Length
+        Dim _ile As Integer = pom_row.Length
         _licznik = 0
 
         For Each _DataRow_Temp As DataRow In pom_row
@@ -70,7 +70,7 @@ Module Module1
                         _DataTable_TraNagRelacje = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Select("*", "CDN.TraNagRelacje", "((TrR_FaId  = " & _DataTable_Tranag.Rows(0)("trn_trnid") & ") and ( (TrR_TrNTyp = 302001) or (TrR_TrNTyp = 302002) )) or ((TrR_TrNId = " & _DataTable_Tranag.Rows(0)("trn_trnid") & ") and ( (TrR_FaTyp  = 302001) OR (TrR_FaTyp  = 302002) ))", "", False, 0)
                         If _DataTable_TraNagRelacje.Rows.Count = 0 Then
                             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("Koryguję dokument " & _DataRow_Temp("Nr zamówienia") & " bo został zmieniony.", False, "", False, False)
-                            JK_Bibliotekax_4.Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.STOPY_16x16, "(" & _licznik & "/" & _if & ")" & "Koryguję dokument " & _DataRow_Temp("Nr zamówienia") & " bo został zmieniony.", False, False)
+                            JK_Bibliotekax_4.Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.STOPY_16x16, "(" & _licznik & "/" & _ile & ")" & "Koryguję dokument " & _DataRow_Temp("Nr zamówienia") & " bo został zmieniony.", False, False)
                             '---Koryguję dokument 
                             Koryguj(_DataRow_Temp, _DataTable_Tranag, _Form)
                         Else
@@ -78,7 +78,7 @@ Module Module1
                             JK_Bibliotekax_4.Module_JK_Funkcje.oo()
                             licznik = licznik + 1
                             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#NPomijam dokument " & _DataRow_Temp("Nr zamówienia") & " - był już skorygowany.", False, "", False, False)
-                            JK_Bibliotekax_4.Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.STOPY_16x16, "(" & _licznik & "/" & _if & ")" & "Pomijam dokument " & _DataRow_Temp("Nr zamówienia") & " - był już skorygowany.", False, False)
+                            JK_Bibliotekax_4.Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.STOPY_16x16, "(" & _licznik & "/" & _ile & ")" & "Pomijam dokument " & _DataRow_Temp("Nr zamówienia") & " - był już skorygowany.", False, False)
                             '-- Pomijam dokument - był już skorygowany.
                         End If
                     Else
@@ -86,7 +86,7 @@ Module Module1
                         JK_Bibliotekax_4.Module_JK_Funkcje.oo()
                         licznik = licznik + 1
                         JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#SPomijam dokument " & _DataRow_Temp("Nr zamówienia") & " - nie był edytowany.", False, "", False, False)
-                        JK_Bibliotekax_4.Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.STOPY_16x16, "(" & _licznik & "/" & _if & ")" & "Pomijam dokument " & _DataRow_Temp("Nr zamówienia") & " - nie był edytowany.", False, False)
+                        JK_Bibliotekax_4.Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.STOPY_16x16, "(" & _licznik & "/" & _ile & ")" & "Pomijam dokument " & _DataRow_Temp("Nr zamówienia") & " - nie był edytowany.", False, False)
                     End If
                 Else
                     '-- Mamy skorygować dokument do Zera
@@ -98,7 +98,7 @@ Module Module1
             Else
                 If Not _DataRow_Temp("Status zamówienia").ToString.ToUpper = "Anulowane".ToUpper Then
                     JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("Dodaję dokument " & _DataRow_Temp("Nr zamówienia"), False, "", False, False)
-                    JK_Bibliotekax_4.Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.STOPY_16x16, "(" & _licznik & "/" & _if & ")" & "Dodaję dokument " & _DataRow_Temp("Nr zamówienia"), False, False)
+                    JK_Bibliotekax_4.Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.STOPY_16x16, "(" & _licznik & "/" & _ile & ")" & "Dodaję dokument " & _DataRow_Temp("Nr zamówienia"), False, False)
                     Dodaj(_DataRow_Temp, _Form)
 
                 Else
@@ -109,7 +109,7 @@ Module Module1
 
 
                     JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#SPomijam dokument " & _DataRow_Temp("Nr zamówienia") & " - jest anulowany.", False, "", False, False)
-                    JK_Bibliotekax_4.Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.Uwaga_16x16, "(" & _licznik & "/" & _if & ")" & "Pomijam dokument " & _DataRow_Temp("Nr zamówienia") & " - jest anulowany.", False, False)
+                    JK_Bibliotekax_4.Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.Uwaga_16x16, "(" & _licznik & "/" & _ile & ")" & "Pomijam dokument " & _DataRow_Temp("Nr zamówienia") & " - jest anulowany.", False, False)
 
                 End If
             End If
@@ -512,14 +512,14 @@ Module Module1
                     ' 20.01 comes off and 9.99 is left.
                     Dim modyfikacja = Math.Round((cenaDodane - cenaUsuniete) / _row_tow.Length, 2, MidpointRounding.ToEven)
                     Dim cenaNowa As Double = 0
-                    For Each i As CDNHlmn.ElementHaMagClass In DokHaMag.Elementy
+                    For Each _ElementHMag As CDNHlmn.ElementHaMagClass In DokHaMag.Elementy
                         ' Only elements with Lp equal to 0 are lowered. The share is subtracted as
                         ' an absolute value, and inside this branch it is always positive.
-                        If i.Lp = 0 Then
-                            Module_Form_Status.Form_Status_Dodaj_Opis("Modyfikuję cenę towaru (" & i.TowarNazwa & ") z " & Format(i.CenaT, "### ##0.00") & " na " & Format(i.CenaT - IIf(modyfikacja > 0, modyfikacja, modyfikacja * -1), "### ##0.00"), False, "", False, False)
-                            Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.STOPY_16x16, "Modyfikuję cenę towaru (" & i.TowarNazwa & ") z " & Format(i.CenaT, "### ##0.00") & " na " & Format(i.CenaT - IIf(modyfikacja > 0, modyfikacja, modyfikacja * -1), "### ##0.00"), False, False)
-                            i.CenaT = i.CenaT - IIf(modyfikacja > 0, modyfikacja, modyfikacja * -1)
-                            cenaNowa = cenaNowa + i.CenaT
+                        If _ElementHMag.Lp = 0 Then
+                            Module_Form_Status.Form_Status_Dodaj_Opis("Modyfikuję cenę towaru (" & _ElementHMag.TowarNazwa & ") z " & Format(_ElementHMag.CenaT, "### ##0.00") & " na " & Format(_ElementHMag.CenaT - IIf(modyfikacja > 0, modyfikacja, modyfikacja * -1), "### ##0.00"), False, "", False, False)
+                            Form_Pusta_Module.TSL_Status_Ustaw_IkoneTekst(_Form, My.Resources.STOPY_16x16, "Modyfikuję cenę towaru (" & _ElementHMag.TowarNazwa & ") z " & Format(_ElementHMag.CenaT, "### ##0.00") & " na " & Format(_ElementHMag.CenaT - IIf(modyfikacja > 0, modyfikacja, modyfikacja * -1), "### ##0.00"), False, False)
+                            _ElementHMag.CenaT = _ElementHMag.CenaT - IIf(modyfikacja > 0, modyfikacja, modyfikacja * -1)
+                            cenaNowa = cenaNowa + _ElementHMag.CenaT
                         End If
                     Next
                 End If

@@ -4,7 +4,6 @@
 Module JK_ImportFA
 
     Public _DataTable_Poz As DataTable
-    Public _Czy_Adres_Dodatkowy As Boolean
 
     ''' <summary>
     ''' Reads every sheet of the workbook, the first row as the header. Columns are String, named

@@ -40,7 +40,6 @@ Module Module1
         ' Total row count, shown with _licznik as "(n/total)" in the status bar. _licznik counts
         ' only this call.
         Dim _ile As Integer = pom_row.Length
-        _licznik = 0
 
         For Each _DataRow_Temp As DataRow In pom_row
             _licznik = _licznik + 1
@@ -125,13 +124,7 @@ Module Module1
         Dim _row() As DataRow
 
 
-        Dim _Czy_Adres_Dodatkowy As Boolean
         Dim _RodzajDostawy As String
-        Dim _Kraj As Object
-        Dim _Nazwa1 As Object
-        Dim _Nazwa2 As Object
-        Dim _Identyfikator As Object
-        Dim _Telefon As Object
 
         Dim pRozd_Vat As Double
 
@@ -162,16 +155,9 @@ Module Module1
 
                 '-- SZukam kontrahenta 
                 Dim dokhamag_Podmiot As CDNHeal.Kontrahent
-                dokhamag_Podmiot = New CDNHeal.Kontrahent()
 
 
-                _Czy_Adres_Dodatkowy = JK_ImportFA._Czy_Adres_Dodatkowy
                 _RodzajDostawy = pRowNag("Rodzaj m# dostawy")
-                _Kraj = ""
-                _Nazwa1 = _row(0)("Imię") & " " & _row(0)("Nazwisko")
-                _Nazwa2 = ""
-                _Identyfikator = ""
-                _Telefon = ""
 
 
 
@@ -237,7 +223,6 @@ Module Module1
                 Dim _listaVat As New ArrayList
                 Dim _listaWartosci As New ArrayList
                 Dim _listaKategorie As New ArrayList
-                Dim _listaTow As New ArrayList
 
 
                 For Each pRow As DataRow In _row
@@ -449,7 +434,7 @@ Module Module1
                 ' element twice, not two elements.
                 For i As Integer = 0 To _row_tow.Length - 1
                     Dim _elementy As CDNBase.ClientCollectionClass = DokHaMag.Elementy
-                    For j As Object = _elementy.Count - 1 To 0 Step -1
+                    For j As Integer = _elementy.Count - 1 To 0 Step -1
                         Dim t As CDNHlmn.ElementHaMagClass = _elementy(j)
                         If t.TowarNazwa.ToUpper.Trim = _row_tow(i)("Nazwa posiłku").ToString.ToUpper.Trim Then
                             pListContainDeleted.Add(t.Lp)
@@ -528,7 +513,7 @@ Module Module1
                 Dim _elementy_kasuj As CDNBase.ClientCollectionClass = DokHaMag.Elementy
                 ' Deletes from the end so removing an element does not shift the indexes still to
                 ' be visited.
-                For i2 As Object = _elementy_kasuj.Count - 1 To 0 Step -1
+                For i2 As Integer = _elementy_kasuj.Count - 1 To 0 Step -1
                     Dim Element As CDNHlmn.ElementHaMagClass = _elementy_kasuj(i2)
                     If pListContainDeleted.IndexOf(Element.Lp) > -1 Then
                         _elementy_kasuj.Delete(_elementy_kasuj(i2))

@@ -428,7 +428,7 @@ Module Module1
 
 
                 ' pListContainDeleted collects the Lp of elements whose name matches an unchanged
-                ' row. Those elements are deleted from the correction at 453, so it keeps only the
+                ' row. Those elements are deleted from the correction below, so it keeps only the
                 ' other lines. The scan starts from the last element each time and stops at the
                 ' first match. Two unchanged rows with the same meal name therefore mark the same
                 ' element twice, not two elements.
@@ -474,7 +474,7 @@ Module Module1
                         _ElementHMag.UstawNazweTowaru((_row_tow(i)("Nazwa posiłku") & ""))
                     End If
                     ' Added lines get the meal name without a rate prefix, and the same rate
-                    ' conversion as at 220.
+                    ' conversion as in Dodaj.
                     _ElementHMag.Stawka = (_row_tow(i)("Stawka VAT") & "").ToString.Replace(".", ",") * 100
 
 
@@ -491,7 +491,7 @@ Module Module1
 
                 If cenaUsuniete < cenaDodane Then
                     ' Spreads the excess of added over removed value evenly over the added rows.
-                    ' _row_tow was reassigned at 409, so its length is the number of added rows.
+                    ' _row_tow was last set to the "dodane" rows, so its length is their count.
                     ' Example: added 30.00, removed 10.00, two added rows gives 10.00 off each
                     ' line, leaving 10.00 in total. With three added rows the share is 6.67, so
                     ' 20.01 comes off and 9.99 is left.
